@@ -151,12 +151,13 @@ Public Class TimedDownloaderService
         Dim wc As New WebClient
         Dim newDirectoryPath As String
         Dim newFilePath As String
+        Dim runTime As Date = Now
 
         ' Build the new filename, directory, and directory path
-        newDirectoryPath = fileDirectoryPath & "\" & Format(Now, "yyyyMMdd")
-        ' Now is read again, so a run straddling midnight can name the file with the next day. A
+        newDirectoryPath = fileDirectoryPath & "\" & Format(runTime, "yyyyMMdd")
+        ' Now is read once, so folder and file name share the day. A
         ' run at 14:30:05 writes yyyyMMdd\yyyyMMdd143005.ext; two runs in one second share a path.
-        newFilePath = newDirectoryPath & "\" & Format(Now, "yyyyMMddHHmmss") & "." & ext
+        newFilePath = newDirectoryPath & "\" & Format(runTime, "yyyyMMddHHmmss") & "." & ext
 
         ' If the directory doesn't exist, create it
         If Not System.IO.Directory.Exists(fileDirectoryPath) Then
@@ -208,10 +209,10 @@ Public Class TimedDownloaderService
                 ' DateDiff counts calendar-day boundaries, not 24-hour spans: created 23:00,
                 ' checked 01:00 next day gives 1. Creation time decides age, not the name. With
                 ' DaysToKeepFiles 7 a file goes after 8 boundaries. The extension test is a
-                ' case-sensitive suffix without the dot, so 'csv' also matches 'x.mycsv'.
+                ' case-sensitive suffix with the dot, so 'csv' does not match 'x.mycsv'.
                 intDaysToKeep = CInt(DateDiff(DateInterval.Day, File.GetCreationTime((filePath)), Now))
                 ' Only delete if older than the specified max date AND it matches the specified extension
-                If (intDaysToKeep > daysToKeepFiles) And filePath.EndsWith(ext) Then
+                If (intDaysToKeep > daysToKeepFiles) And filePath.EndsWith("." & ext) Then
                     Try
                         If Logging.isDebug Then Logging.WriteToEventLog("Deleting '" & filePath & "'")
                         File.Delete(filePath)
@@ -229,10 +230,9 @@ Public Class TimedDownloaderService
                 CleanDownloadedFiles(subDir)
 
                 ' Delete empty directory
-                If Directory.GetFiles(subDir).Length = 0 Then
-                    ' Only files are counted, so a folder holding only subfolders passes and the
-                    ' non-recursive delete throws, which is logged. An empty folder for today is
-                    ' deleted too and recreated on the next download.
+                If Directory.GetFileSystemEntries(subDir).Length = 0 Then
+                    ' Files and folders are counted, so only an empty folder is deleted. An empty
+                    ' folder for today is deleted too and recreated on the next download.
                     Try
                         If Logging.isDebug Then Logging.WriteToEventLog("Directory '" & subDir & "' empty, deleting")
                         Directory.Delete(subDir)
