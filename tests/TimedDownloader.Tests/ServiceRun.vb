@@ -37,7 +37,7 @@ Public Class ServiceRun
     ''' <summary>Ends the service as `kill $(cat LOCKFILE)` does; True when it has exited.</summary>
     Public Function [Stop]() As Boolean
         Process.Start("kill", service.Id.ToString()).WaitForExit()
-        Return service.WaitForExit(20000)
+        Return Exited()
     End Function
 
     Public Function Exited() As Boolean
