@@ -28,6 +28,8 @@ Public Class Logging
             ' Any failure, including source registration, is swallowed so logging never throws
             ' into a caller; no shown caller checks the result.
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 

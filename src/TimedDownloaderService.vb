@@ -188,6 +188,8 @@ Public Class TimedDownloaderService
         Catch ex As Exception
             ' Download failures are logged only in debug mode; otherwise they pass silently.
             If Logging.isDebug Then Logging.WriteToEventLog("Could not download '" & downloadUrl & " - " & ex.Message, , EventLogEntryType.Error)
+        Finally
+            wc.Dispose()
         End Try
     End Sub
 
