@@ -20,8 +20,8 @@ Public Class TimedDownloaderService
     Private ext As String
 
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on a thread-pool thread and keeps repeating, so a run
-    ''' longer than the interval can overlap the next.
+    ''' System.Timers.Timer raises Elapsed on a thread-pool thread and keeps repeating; a tick that
+    ''' comes while the last run still goes is skipped, so runs never overlap.
     ''' </summary>
     Private WithEvents timer1 As New Timers.Timer
 
@@ -141,7 +141,12 @@ Public Class TimedDownloaderService
     ''' Handle the polling timer's tick
     ''' </summary>
     Private Sub timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles timer1.Elapsed
-        DoWork()
+        If Not Monitor.TryEnter(timer1) Then Exit Sub
+        Try
+            DoWork()
+        Finally
+            Monitor.Exit(timer1)
+        End Try
     End Sub
 
     ''' <summary>
