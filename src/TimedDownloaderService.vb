@@ -203,7 +203,7 @@ Public Class TimedDownloaderService
     ''' </summary>
     ''' <param name="dir">The directory to clean</param>
     Private Sub CleanDownloadedFiles(ByVal dir As String)
-        Dim intDaysToKeep As Integer
+        Dim intDaysOld As Integer
         Dim filePath As String
         Dim subDir As String
 
@@ -217,9 +217,9 @@ Public Class TimedDownloaderService
                 ' checked 01:00 next day gives 1. Creation time decides age, not the name. With
                 ' DaysToKeepFiles 7 a file goes after 8 boundaries. The extension test is a
                 ' case-sensitive suffix with the dot, so 'csv' does not match 'x.mycsv'.
-                intDaysToKeep = CInt(DateDiff(DateInterval.Day, File.GetCreationTime((filePath)), Now))
+                intDaysOld = CInt(DateDiff(DateInterval.Day, File.GetCreationTime((filePath)), Now))
                 ' Only delete if older than the specified max date AND it matches the specified extension
-                If (intDaysToKeep > daysToKeepFiles) And filePath.EndsWith("." & ext) Then
+                If (intDaysOld > daysToKeepFiles) And filePath.EndsWith("." & ext) Then
                     Try
                         If Logging.isDebug Then Logging.WriteToEventLog("Deleting '" & filePath & "'")
                         File.Delete(filePath)
