@@ -217,7 +217,7 @@ Public Class TimedDownloaderService
                 ' checked 01:00 next day gives 1. Creation time decides age, not the name. With
                 ' DaysToKeepFiles 7 a file goes after 8 boundaries. The extension test is a
                 ' case-sensitive suffix with the dot, so 'csv' does not match 'x.mycsv'.
-                intDaysOld = CInt(DateDiff(DateInterval.Day, File.GetCreationTime((filePath)), Now))
+                intDaysOld = CInt(DateDiff(DateInterval.Day, File.GetCreationTime(filePath), Now))
                 ' Only delete if older than the specified max date AND it matches the specified extension
                 If (intDaysOld > daysToKeepFiles) And filePath.EndsWith("." & ext) Then
                     Try
