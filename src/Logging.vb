@@ -26,7 +26,7 @@ Public Class Logging
             Return True
         Catch ex As Exception
             ' Any failure, including source registration, is swallowed so logging never throws
-            ' into a caller; no shown caller checks the result.
+            ' into a caller; no caller checks the result.
             Return False
         Finally
             objEventLog.Dispose()

@@ -160,8 +160,8 @@ Public Class TimedDownloaderService
 
         ' Build the new filename, directory, and directory path
         newDirectoryPath = fileDirectoryPath & "\" & Format(runTime, "yyyyMMdd")
-        ' Now is read once, so folder and file name share the day. A
-        ' run at 14:30:05 writes yyyyMMdd\yyyyMMdd143005.ext; two runs in one second share a path.
+        ' Now is read once, so folder and file name share the day. A run at 14:30:05 writes
+        ' yyyyMMdd\yyyyMMdd143005.ext; two runs in one second share a path.
         newFilePath = newDirectoryPath & "\" & Format(runTime, "yyyyMMddHHmmss") & "." & ext
 
         ' If the directory doesn't exist, create it
